@@ -353,6 +353,7 @@ Public Class InteropWSDLBririlia
 
     Public Function dl1(ByVal url As String, ByVal dest As String) As Boolean
         Try
+            AddHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
             client.DownloadFileAsync(New Uri(url), dest)
 
             Return True
@@ -375,7 +376,6 @@ Public Class InteropWSDLBririlia
 
     Public Function getprogress() As Integer
 
-        AddHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
         Return proses
     End Function
 
