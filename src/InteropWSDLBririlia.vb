@@ -220,7 +220,7 @@ Public Class InteropWSDLBririlia
         Try
             Dim objreply As System.Net.NetworkInformation.PingReply
             objreply = objping.Send("google.com")
-            Return True
+            Return objreply.Status = System.Net.NetworkInformation.IPStatus.Success
         Catch ex As Exception
             'If the above goes wrong, an error will be thrown
             Return False
@@ -349,11 +349,10 @@ Public Class InteropWSDLBririlia
     Private ImportSukses As Boolean
     Public proses As Integer = 0
 
-    Dim client As New WebClient()
+    Dim WithEvents client As New WebClient()
 
     Public Function dl1(ByVal url As String, ByVal dest As String) As Boolean
         Try
-            AddHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
             client.DownloadFileAsync(New Uri(url), dest)
 
             Return True
@@ -363,7 +362,7 @@ Public Class InteropWSDLBririlia
         End Try
     End Function
 
-    Public Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
+    Public Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs) Handles client.DownloadProgressChanged
         Dim bytesIn = Double.Parse(e.BytesReceived.ToString())
         Dim totalBytes = Double.Parse(e.TotalBytesToReceive.ToString())
         ' The total size is unknown when the server sends no length
@@ -522,6 +521,7 @@ Public Class InteropWSDLBririlia
                 xlApp.Visible = False
                 xlApp.DisplayAlerts = False
                 xlWorkBook = xlApp.Workbooks.Open(LcGetPath)
+                Try
                 Dim formt As Boolean = False
                 Dim LiRowCount As Integer
 
@@ -717,7 +717,9 @@ Public Class InteropWSDLBririlia
                     MessageBox.Show("Applications can not find template format to import data from Excel files you choose.", "Import Data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     LcGetPath = ""
                 End If
+                Finally
                 CloseXlApp()
+                End Try
             Else
                 MessageBox.Show("You did not select a file, import canceled", "Import Data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 LcGetPath = ""
@@ -756,7 +758,7 @@ Public Class InteropWSDLBririlia
                     coulumn = "FA_LIFEMTH,FA_ID,SERIALNO,PICFILE,BARCODE,BRAND,COLOR,CONDITION,MANUFACTURER"
                     coulumn = coulumn1 & coulumn2 & coulumn3 & coulumn
 
-                    Dim myCommand As New OleDbCommand("select top 10" & coulumn & "  FROM m_fa order by fa_id", MySqlcon)
+                    Dim myCommand As New OleDbCommand("select top 10 " & coulumn & "  FROM m_fa order by fa_id", MySqlcon)
                     Dim myReader As OleDbDataReader = myCommand.ExecuteReader
 
                     Dim srv, srn, fad, fapd, trand As Date
@@ -991,6 +993,7 @@ Public Class InteropWSDLBririlia
 
             'something wrong do here!!
             Console.Error.WriteLine("exception: {0}", exc1)
+            Throw
         End Try
     End Function
 
@@ -1061,6 +1064,7 @@ Public Class InteropWSDLBririlia
         Catch exc1 As Exception
 
             Console.Error.WriteLine("exception: {0}", exc1)
+            Throw
         End Try
     End Sub
 

@@ -1,6 +1,7 @@
 ' Stand-in for Excel and its interop types (Microsoft.Office.Interop.Excel): Excel is a host program
 ' that can't be had here. A workbook is a CSV file of one sheet; an empty cell's Value is Nothing.
 ' A visible Application shows its active sheet's cells in a window; formatting is kept as values.
+' As in Excel, an open workbook holds its file: others may read it but not write it until it is closed.
 Imports System.Collections
 
 Namespace Microsoft.Office.Interop.Excel
@@ -107,6 +108,7 @@ Namespace Microsoft.Office.Interop.Excel
                     If field <> "" Then sheet.SetValue(row, column, field)
                 Next
             Next
+            book.Hold()
             books.Add(book)
             Return book
         End Function
@@ -153,6 +155,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Workbook
         Friend ReadOnly App As Application
         Private ReadOnly path As String
+        Private held As FileStream
         Public Property Saved As Boolean
         Public ReadOnly Property Worksheets As Sheets
 
@@ -182,12 +185,19 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
                 lines.Add(String.Join(",", fields))
             Next
+            held.Dispose()
             File.WriteAllLines(path, lines)
+            Hold()
             Saved = True
         End Sub
 
         Public Sub Close()
+            If held IsNot Nothing Then held.Dispose()
             App.Workbooks.Remove(Me)
+        End Sub
+
+        Friend Sub Hold()
+            held = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
         End Sub
     End Class
 

@@ -68,7 +68,7 @@ Namespace System.Data.OleDb
         End Function
 
         Public Function ExecuteReader() As OleDbDataReader
-            Dim m As Match = Regex.Match(CommandText, "^\s*select\s+(?:top\s*(\d+))?(.*?)\s+from\s+(\w+)(?:\s+order\s+by\s+(\w+))?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim m As Match = Regex.Match(CommandText, "^\s*select\s+(?:top\s+(\d+)\s+)?(.*?)\s+from\s+(\w+)(?:\s+order\s+by\s+(\w+))?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not m.Success Then Throw New InvalidOperationException("Command contains unrecognized phrase/keyword.")
             Dim table As Table = Table.Load(Connection, m.Groups(3).Value)
             Dim rows As IEnumerable(Of Object()) = table.Rows

@@ -86,6 +86,15 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub AnImportThatFailsClosesTheWorkbook()
+        Dim file As String = Sheet(Headings, {"T-1"})
+        IO.File.Delete(database & "ImportAsset.txt")
+        Assert.Equal("", Import(file))
+        Assert.Contains("File 'ImportAsset.dbf' does not exist.", messages)
+        IO.File.AppendAllText(file, "")
+    End Sub
+
+    <Fact>
     Public Sub ExportsTheFirstTenAssetsToAVisibleSheet()
         Assert.Equal("", control.ExportExcel(database))
         Dim window As Form = Application.OpenForms.Cast(Of Form).Single(Function(f) f.Text = "ImportTemplate - Excel")

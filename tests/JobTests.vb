@@ -86,6 +86,7 @@ Public Class JobTests
         Assert.Equal("assets", File.ReadAllText(home & "new/C2/m_fa.dbf"))
         Assert.Equal("photo", File.ReadAllText(home & "new/pictures/C2/0001.jpg"))
         Assert.False(Directory.Exists(home & "temp"))
+        Assert.ThrowsAny(Of Exception)(Sub() control.backupall(home & "data/C1", home & "pictures/C1", home & "missing", "week2"))
     End Sub
 
     <Fact>
@@ -96,6 +97,7 @@ Public Class JobTests
         control.zip("pack", home & "docs", home)
         control.restorezip(home & "pack.zip", home & "out")
         Assert.Equal("kept", File.ReadAllText(home & "out/inner/note.txt"))
+        Assert.ThrowsAny(Of Exception)(Sub() control.zip("pack", home & "docs", home & "missing"))
     End Sub
 
     <Fact>
