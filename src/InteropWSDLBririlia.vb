@@ -31,7 +31,7 @@ Public Class InteropWSDLBririlia
 
     Private WSDLBririlia As New InteropWsdl.com.bririlia.ecn.BririliaSoftwareNetwork
 
-    Private count_ As Integer = 0
+    Private retryCount As Integer = 0
 
     <System.Runtime.InteropServices.ComRegisterFunction(), System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _
     Private Shared Sub Register(ByVal t As System.Type)
@@ -174,7 +174,7 @@ Public Class InteropWSDLBririlia
     Public Function Register(ByVal WsdlAdress As String, ByVal Email As String, ByVal Serial As String, ByVal TipeLisensi As String, ByVal Salt As String, ByVal Hash As String) As Object
 
 
-        count_ = 0
+        retryCount = 0
         While (True)
             Try
                 WSDLBririlia.Url = WsdlAdress
@@ -183,8 +183,8 @@ Public Class InteropWSDLBririlia
                 If ex.ToString.Contains("status 404") Then
                     Return "error code 509"
                 End If
-                If count_ <= 5 Then
-                    count_ = count_ + 1
+                If retryCount <= 5 Then
+                    retryCount = retryCount + 1
                 Else
                     Return "error code 508"
                 End If
@@ -194,7 +194,7 @@ Public Class InteropWSDLBririlia
     End Function
 
     Public Function CekVersion(ByVal WsdlAdress As String, ByVal Serial As String, ByVal Activation As String, ByVal User As String, ByVal Company As String, ByVal Doc As String, ByVal WorkStation As String, ByVal AppVersion As String, ByVal AppBuild As String, ByVal Salt As String, ByVal Hash As String) As String
-        count_ = 0
+        retryCount = 0
         While (True)
             Try
                 WSDLBririlia.Url = WsdlAdress
@@ -203,8 +203,8 @@ Public Class InteropWSDLBririlia
                 If ex.ToString.Contains("status 404") Then
                     Return "error code 509"
                 End If
-                If count_ <= 5 Then
-                    count_ = count_ + 1
+                If retryCount <= 5 Then
+                    retryCount = retryCount + 1
                 Else
                     Return "error code 508"
                 End If
@@ -380,7 +380,7 @@ Public Class InteropWSDLBririlia
 
     Public Function KlaimVoucher(ByVal WsdlAdress As String, ByVal voucherid As String, ByVal serial As String, ByVal timestamp As String) As Object
 
-        count_ = 0
+        retryCount = 0
         While (True)
             Try
                 WSDLBririlia.Url = WsdlAdress
@@ -389,8 +389,8 @@ Public Class InteropWSDLBririlia
                 If ex.ToString.Contains("status 404") Then
                     Return "error code 509"
                 End If
-                If count_ <= 5 Then
-                    count_ = count_ + 1
+                If retryCount <= 5 Then
+                    retryCount = retryCount + 1
                 Else
                     Return "error code 508"
                 End If
@@ -402,8 +402,8 @@ Public Class InteropWSDLBririlia
 
     Private Function XLStoDate(ByRef CparValue As String, Optional ByVal WithComma As Boolean = True) As String
 
-        Dim gle As Date
-        gle = Now()
+        Dim currentDate As Date
+        currentDate = Now()
 
         If CparValue <> "" And ImportSukses Then
 
@@ -413,12 +413,12 @@ Public Class InteropWSDLBririlia
             Catch ex As Exception
                 MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Date Value" & Chr(9) & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ImportSukses = False
-                XLStoDate = "date(" + gle.ToString("yyyy, MM, dd") + ")"
+                XLStoDate = "date(" + currentDate.ToString("yyyy, MM, dd") + ")"
 
             End Try
 
         Else
-            XLStoDate = "date(" + gle.ToString("yyyy, MM, dd") + ")"
+            XLStoDate = "date(" + currentDate.ToString("yyyy, MM, dd") + ")"
 
             ImportSukses = False
         End If
@@ -522,7 +522,7 @@ Public Class InteropWSDLBririlia
                 xlApp.DisplayAlerts = False
                 xlWorkBook = xlApp.Workbooks.Open(LcGetPath)
                 Try
-                Dim formt As Boolean = False
+                Dim formatFound As Boolean = False
                 Dim LiRowCount As Integer
 
                 For Each xlWorkSheet In xlWorkBook.Worksheets
@@ -574,12 +574,12 @@ Public Class InteropWSDLBririlia
                     And UCase(xlWorkSheet.Cells(1, 46).Value) = UCase("condition") _
                     And UCase(xlWorkSheet.Cells(1, 47).Value) = UCase("manufacturer") _
                     And xlWorkSheet.Cells(1, 48).Value = "" Then
-                        formt = True
+                        formatFound = True
                         Exit For
                     End If
                 Next
 
-                If formt Then
+                If formatFound Then
                     LiRowCount = 2
 
 
@@ -639,7 +639,7 @@ Public Class InteropWSDLBririlia
                             Dim BARCODE As String
                             Dim BRAND As String
                             Dim COLOR As String
-                            Dim _CONDITION_ As String
+                            Dim CONDITION As String
                             Dim MANUFACTURER As String
 
                             ImportSukses = True
@@ -692,12 +692,12 @@ Public Class InteropWSDLBririlia
                                 BARCODE = XLStoString(xlWorkSheet.Cells(LiRowCount, 43).value)
                                 BRAND = XLStoString(xlWorkSheet.Cells(LiRowCount, 44).value)
                                 COLOR = XLStoString(xlWorkSheet.Cells(LiRowCount, 45).value)
-                                _CONDITION_ = XLStoString(xlWorkSheet.Cells(LiRowCount, 46).value)
+                                CONDITION = XLStoString(xlWorkSheet.Cells(LiRowCount, 46).value)
                                 MANUFACTURER = XLStoString(xlWorkSheet.Cells(LiRowCount, 47).value, False)
 
                                 If ImportSukses = True Then
 
-                                    sqlstr = "INSERT INTO ImportAsset VALUES(" & FA_TAG_SQL & FA_DESC & FA_MODEL & GRP_CODE & LOC_CODE & COST_NO & CUSTD_CODE & VEND_CODE & FA_ACQDATE & FA_ACQCOST & FA_PURC & FA_BOOKRATE & SRV_ID & SRV_NEXT & SRV_CONTRACT & SRV_WRTY & PRIVATE_USE & DEPR_MTH & DEPR_RATE & DEPR_RESIDU & DEPR_OWDV & TAX_MTH & TAX_RATE & TAX_RESIDU & TAX_OWDV & FA_LIFE & TRAN_DATE & TRAN_STATUS & TRAN_TYPE & CLASS_CODE & FA_OLDID & STATUS & USER_ID & LAST_UPD & DRCR & AC_NO & DESCR & FA_PURCDATE & FA_LIFEMTH & FA_ID & SERIALNO & PICFILE & BARCODE & BRAND & COLOR & _CONDITION_ & MANUFACTURER & ")"
+                                    sqlstr = "INSERT INTO ImportAsset VALUES(" & FA_TAG_SQL & FA_DESC & FA_MODEL & GRP_CODE & LOC_CODE & COST_NO & CUSTD_CODE & VEND_CODE & FA_ACQDATE & FA_ACQCOST & FA_PURC & FA_BOOKRATE & SRV_ID & SRV_NEXT & SRV_CONTRACT & SRV_WRTY & PRIVATE_USE & DEPR_MTH & DEPR_RATE & DEPR_RESIDU & DEPR_OWDV & TAX_MTH & TAX_RATE & TAX_RESIDU & TAX_OWDV & FA_LIFE & TRAN_DATE & TRAN_STATUS & TRAN_TYPE & CLASS_CODE & FA_OLDID & STATUS & USER_ID & LAST_UPD & DRCR & AC_NO & DESCR & FA_PURCDATE & FA_LIFEMTH & FA_ID & SERIALNO & PICFILE & BARCODE & BRAND & COLOR & CONDITION & MANUFACTURER & ")"
                                     Dim myIN As OleDbCommand
                                     myIN = New OleDbCommand(sqlstr, mySqlcon)
                                     myIN.ExecuteNonQuery()
@@ -746,19 +746,19 @@ Public Class InteropWSDLBririlia
             Using (MySqlcon)
                 Using MySqlCommand As OleDbCommand = New OleDbCommand() With {.Connection = MySqlcon}
                     MySqlcon.Open()
-                    Dim coulumn As String
-                    Dim coulumn1 As String
-                    Dim coulumn2 As String
-                    Dim coulumn3 As String
+                    Dim column As String
+                    Dim column1 As String
+                    Dim column2 As String
+                    Dim column3 As String
 
 
-                    coulumn1 = "FA_TAG,FA_DESC,FA_MODEL,GRP_CODE,LOC_CODE,COST_NO,CUSTD_CODE,VEND_CODE,FA_ACQDATE,FA_ACQCOST,FA_PURC,FA_BOOKRATE,SRV_ID,"
-                    coulumn2 = "SRV_NEXT,SRV_CONTRACT,SRV_WRTY,PRIVATE_USE,DEPR_MTH,DEPR_RATE,DEPR_RESIDU,DEPR_OWDV,TAX_MTH,TAX_RATE,TAX_RESIDU,TAX_OWDV,"
-                    coulumn3 = "FA_LIFE,TRAN_DATE,TRAN_STATUS,TRAN_TYPE,CLASS_CODE,FA_OLDID,STATUS,USER_ID,LAST_UPD,DRCR,AC_NO,DESCR,FA_PURCDATE,"
-                    coulumn = "FA_LIFEMTH,FA_ID,SERIALNO,PICFILE,BARCODE,BRAND,COLOR,CONDITION,MANUFACTURER"
-                    coulumn = coulumn1 & coulumn2 & coulumn3 & coulumn
+                    column1 = "FA_TAG,FA_DESC,FA_MODEL,GRP_CODE,LOC_CODE,COST_NO,CUSTD_CODE,VEND_CODE,FA_ACQDATE,FA_ACQCOST,FA_PURC,FA_BOOKRATE,SRV_ID,"
+                    column2 = "SRV_NEXT,SRV_CONTRACT,SRV_WRTY,PRIVATE_USE,DEPR_MTH,DEPR_RATE,DEPR_RESIDU,DEPR_OWDV,TAX_MTH,TAX_RATE,TAX_RESIDU,TAX_OWDV,"
+                    column3 = "FA_LIFE,TRAN_DATE,TRAN_STATUS,TRAN_TYPE,CLASS_CODE,FA_OLDID,STATUS,USER_ID,LAST_UPD,DRCR,AC_NO,DESCR,FA_PURCDATE,"
+                    column = "FA_LIFEMTH,FA_ID,SERIALNO,PICFILE,BARCODE,BRAND,COLOR,CONDITION,MANUFACTURER"
+                    column = column1 & column2 & column3 & column
 
-                    Dim myCommand As New OleDbCommand("select top 10 " & coulumn & "  FROM m_fa order by fa_id", MySqlcon)
+                    Dim myCommand As New OleDbCommand("select top 10 " & column & "  FROM m_fa order by fa_id", MySqlcon)
                     Dim myReader As OleDbDataReader = myCommand.ExecuteReader
 
                     Dim srv, srn, fad, fapd, trand As Date
@@ -1010,8 +1010,8 @@ Public Class InteropWSDLBririlia
             'copy all table database
             Dim pathTable As String = PackTemp + "table"
             Dim tables As Array = Directory.GetFiles(pathTable)
-            For Each currentfle In tables
-                File.Copy(currentfle, parentpath + "\" + co_id + "\" + Path.GetFileName(CStr(currentfle)), True)
+            For Each currentfile In tables
+                File.Copy(currentfile, parentpath + "\" + co_id + "\" + Path.GetFileName(CStr(currentfile)), True)
             Next
 
             'copy all asset picture
