@@ -363,8 +363,8 @@ Public Class InteropWSDLBririlia
     End Function
 
     Public Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs) Handles client.DownloadProgressChanged
-        Dim bytesIn = Double.Parse(e.BytesReceived.ToString())
-        Dim totalBytes = Double.Parse(e.TotalBytesToReceive.ToString())
+        Dim bytesIn As Double = e.BytesReceived
+        Dim totalBytes As Double = e.TotalBytesToReceive
         ' The total size is unknown when the server sends no length
         If totalBytes > 0 Then
             Dim percentage = bytesIn / totalBytes * 100
@@ -471,7 +471,7 @@ Public Class InteropWSDLBririlia
         If WithComma Then XLStoString += ","
     End Function
 
-    Private Function releaseObject(ByVal obj As Object)
+    Private Sub releaseObject(ByVal obj As Object)
         Try
             System.Runtime.InteropServices.Marshal.ReleaseComObject(obj)
             obj = Nothing
@@ -480,13 +480,13 @@ Public Class InteropWSDLBririlia
             MessageBox.Show("Unable to release the Object " + ex.Message)
         End Try
         GC.Collect()
-    End Function
+    End Sub
 
     Dim xlApp As Microsoft.Office.Interop.Excel.Application
     Dim xlWorkBook As Microsoft.Office.Interop.Excel.Workbook
     Dim xlWorkSheet As Microsoft.Office.Interop.Excel.Worksheet
 
-    Private Function CloseXlApp()
+    Private Sub CloseXlApp()
 
         xlWorkBook.Saved = True
         xlWorkBook.Save()
@@ -498,7 +498,7 @@ Public Class InteropWSDLBririlia
         releaseObject(xlWorkBook)
         releaseObject(xlApp)
 
-    End Function
+    End Sub
 
     Public Function ImportExcelData(ByRef LcPath As String) As String
         Dim sqlstr As String
@@ -514,7 +514,6 @@ Public Class InteropWSDLBririlia
             FileBrowse.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.MyDocuments
             FileBrowse.Filter = "All Files (*.*)|*.*|Excel files (*.xlsx)|*.xlsx|CSV Files (*.csv)|*.csv|XLS Files (*.xls)|*xls"
             If FileBrowse.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-                Dim fi As New IO.FileInfo(FileBrowse.FileName)
                 LcGetPath = FileBrowse.FileName
                 xlApp = New Microsoft.Office.Interop.Excel.ApplicationClass
 
@@ -1011,7 +1010,7 @@ Public Class InteropWSDLBririlia
             Dim pathTable As String = PackTemp + "table"
             Dim tables As Array = Directory.GetFiles(pathTable)
             For Each currentfile In tables
-                File.Copy(currentfile, parentpath + "\" + co_id + "\" + Path.GetFileName(CStr(currentfile)), True)
+                File.Copy(currentfile, parentpath + "\" + co_id + "\" + Path.GetFileName(currentfile), True)
             Next
 
             'copy all asset picture
