@@ -411,7 +411,7 @@ Public Class InteropWSDLBririlia
                 XLStoDate = "date(" + Date.Parse(CparValue).ToString("yyyy, MM, dd") + ")"
 
             Catch ex As Exception
-                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Date Value" & Chr(9) & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Date Value" & vbTab & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ImportSukses = False
                 XLStoDate = "date(" + currentDate.ToString("yyyy, MM, dd") + ")"
 
@@ -434,12 +434,12 @@ Public Class InteropWSDLBririlia
                     XLStoNum = CparValue
 
                 Else
-                    MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & Chr(9) & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & vbTab & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ImportSukses = False
                     XLStoNum = "0"
                 End If
             Catch ex As Exception
-                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & Chr(9) & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & vbTab & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ImportSukses = False
                 XLStoNum = "0"
             End Try
@@ -459,7 +459,7 @@ Public Class InteropWSDLBririlia
                 ' A quote inside the value is written as a separate "'" literal joined to the rest
                 XLStoString = "'" + CparValue.Replace("'", "' + ""'"" + '") + "'"
             Catch ex As Exception
-                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & Chr(9) & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("An error occurred while translating the data" & vbCrLf & "Numeric Value" & vbTab & ":" + CparValue, "Import data", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ImportSukses = False
                 XLStoString = "''"
             End Try
@@ -931,15 +931,15 @@ Public Class InteropWSDLBririlia
 
 
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeTop).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeTop).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeTop).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
                     oRange.Interior.Color = Color.Blue
                     oRange.Font.Bold = True
@@ -948,12 +948,12 @@ Public Class InteropWSDLBririlia
                     oRange.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
 
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Weight = 2
+                    oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
                     MySqlcon.Close()
 

@@ -17,6 +17,10 @@ Namespace Microsoft.Office.Interop.Excel
         xlContinuous = 1
     End Enum
 
+    Public Enum XlBorderWeight
+        xlThin = 2
+    End Enum
+
     Public Enum XlVAlign
         xlVAlignCenter = -4108
     End Enum
