@@ -582,14 +582,14 @@ Public Class InteropWSDLBririlia
                     LiRowCount = 2
 
 
-                    Dim mySqlcon As New OleDb.OleDbConnection("Provider=VFPOLEDB.4;Data Source=" & LcPath & ";Mode=Share Deny None; Persist Security Info=True;Extended Properties=dBase IV;Collating Sequence=MACHINE")
+                    Dim myDbConnection As New OleDb.OleDbConnection("Provider=VFPOLEDB.4;Data Source=" & LcPath & ";Mode=Share Deny None; Persist Security Info=True;Extended Properties=dBase IV;Collating Sequence=MACHINE")
 
-                    Using (mySqlcon)
-                        Using MySqlCommand As OleDbCommand = New OleDbCommand() With {.Connection = mySqlcon}
-                            mySqlcon.Open()
+                    Using (myDbConnection)
+                        Using myDbCommand As OleDbCommand = New OleDbCommand() With {.Connection = myDbConnection}
+                            myDbConnection.Open()
                             Dim cmDelete = "delete from ImportAsset"
                             Dim myDelete As OleDbCommand
-                            myDelete = New OleDbCommand(cmDelete, mySqlcon)
+                            myDelete = New OleDbCommand(cmDelete, myDbConnection)
                             myDelete.ExecuteNonQuery()
 
                             Dim FA_TAG As String
@@ -698,7 +698,7 @@ Public Class InteropWSDLBririlia
 
                                     sqlstr = "INSERT INTO ImportAsset VALUES(" & FA_TAG_SQL & FA_DESC & FA_MODEL & GRP_CODE & LOC_CODE & COST_NO & CUSTD_CODE & VEND_CODE & FA_ACQDATE & FA_ACQCOST & FA_PURC & FA_BOOKRATE & SRV_ID & SRV_NEXT & SRV_CONTRACT & SRV_WRTY & PRIVATE_USE & DEPR_MTH & DEPR_RATE & DEPR_RESIDU & DEPR_OWDV & TAX_MTH & TAX_RATE & TAX_RESIDU & TAX_OWDV & FA_LIFE & TRAN_DATE & TRAN_STATUS & TRAN_TYPE & CLASS_CODE & FA_OLDID & STATUS & USER_ID & LAST_UPD & DRCR & AC_NO & DESCR & FA_PURCDATE & FA_LIFEMTH & FA_ID & SERIALNO & PICFILE & BARCODE & BRAND & COLOR & CONDITION & MANUFACTURER & ")"
                                     Dim myIN As OleDbCommand
-                                    myIN = New OleDbCommand(sqlstr, mySqlcon)
+                                    myIN = New OleDbCommand(sqlstr, myDbConnection)
                                     myIN.ExecuteNonQuery()
 
                                 Else
@@ -709,7 +709,7 @@ Public Class InteropWSDLBririlia
                                 End If
                                 LiRowCount = LiRowCount + 1
                             Loop
-                            mySqlcon.Close()
+                            myDbConnection.Close()
                         End Using
                     End Using
                 Else
@@ -741,10 +741,10 @@ Public Class InteropWSDLBririlia
         Try
 
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
-            Dim MySqlcon As New OleDb.OleDbConnection("Provider=VFPOLEDB.4;Data Source=" & LcPath & ";Mode=Share Deny None; Persist Security Info=True;Extended Properties=dBase IV;Collating Sequence=MACHINE")
-            Using (MySqlcon)
-                Using MySqlCommand As OleDbCommand = New OleDbCommand() With {.Connection = MySqlcon}
-                    MySqlcon.Open()
+            Dim myDbConnection As New OleDb.OleDbConnection("Provider=VFPOLEDB.4;Data Source=" & LcPath & ";Mode=Share Deny None; Persist Security Info=True;Extended Properties=dBase IV;Collating Sequence=MACHINE")
+            Using (myDbConnection)
+                Using myDbCommand As OleDbCommand = New OleDbCommand() With {.Connection = myDbConnection}
+                    myDbConnection.Open()
                     Dim column As String
                     Dim column1 As String
                     Dim column2 As String
@@ -757,7 +757,7 @@ Public Class InteropWSDLBririlia
                     column = "FA_LIFEMTH,FA_ID,SERIALNO,PICFILE,BARCODE,BRAND,COLOR,CONDITION,MANUFACTURER"
                     column = column1 & column2 & column3 & column
 
-                    Dim myCommand As New OleDbCommand("select top 10 " & column & "  FROM m_fa order by fa_id", MySqlcon)
+                    Dim myCommand As New OleDbCommand("select top 10 " & column & "  FROM m_fa order by fa_id", myDbConnection)
                     Dim myReader As OleDbDataReader = myCommand.ExecuteReader
 
                     Dim srv, srn, fad, fapd, trand As Date
@@ -955,7 +955,7 @@ Public Class InteropWSDLBririlia
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
                     oRange.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
 
-                    MySqlcon.Close()
+                    myDbConnection.Close()
 
                 End Using
 
